@@ -12,9 +12,9 @@ dotnet build -v:q -nologo src/App.vbproj
 bash stubs/database.sh
 bash stubs/directory.sh
 mkdir -p .run/nginx
-if ! pgrep -f fastcgi-mono-server4 >/dev/null; then
-  MONO_IOMAP=all nohup fastcgi-mono-server4 /applications=/:"$PWD/src" /socket=tcp:127.0.0.1:9000 > .run/fastcgi.log 2>&1 &
-fi
+# Started anew each time, so the site runs the build just made.
+pkill -f fastcgi-mono-server4 && sleep 1
+MONO_IOMAP=all nohup fastcgi-mono-server4 /applications=/:"$PWD/src" /socket=tcp:127.0.0.1:9000 > .run/fastcgi.log 2>&1 &
 cat > .run/nginx/nginx.conf <<CONF
 pid $PWD/.run/nginx/pid;
 error_log $PWD/.run/nginx/error.log;

@@ -12,7 +12,7 @@ if [ ! -d "$dir/data" ]; then
 fi
 if ! pgrep -f "mariadbd --datadir=$dir/data" >/dev/null; then
   mariadbd --datadir="$dir/data" --socket="$dir/sock" --port=3307 --bind-address=127.0.0.1 \
-    --sql-mode=MSSQL --user=root --pid-file="$dir/pid" --log-error="$dir/log" &
+    --sql-mode=MSSQL --user=root --pid-file="$dir/pid" --log-error="$dir/log" 2>/dev/null &
   for i in $(seq 60); do sql -e 'SELECT 1' >/dev/null 2>&1 && break; sleep 1; done
 fi
 if [ -n "$fresh" ]; then

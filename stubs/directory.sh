@@ -26,7 +26,7 @@ if [ ! -f "$dir/etc/smb.conf" ]; then
     --server-role=dc --dns-backend=NONE --adminpass=$pass --use-rfc2307 \
     --option="interfaces=lo" --option="bind interfaces only=yes" --option="server services=ldap" \
     --option="tls keyfile=$dir/tls/key.pem" --option="tls certfile=$dir/tls/cert.pem" \
-    --option="tls cafile=$dir/tls/ca.pem" >/dev/null
+    --option="tls cafile=$dir/tls/ca.pem" > "$dir/provision.log" 2>&1
   # The test directory: nested groups, a membership cycle, a computer member, a PSO.
   tool user create alice $pass --given-name=Alice --surname=Archer --mail-address=alice@corp.portal.test
   tool user create bob $pass
