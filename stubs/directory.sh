@@ -19,9 +19,6 @@ if [ ! -f "$dir/etc/smb.conf" ]; then
   openssl x509 -req -in "$dir/tls/dc.csr" -CA "$dir/tls/ca.pem" -CAkey "$dir/tls/ca.key" -CAcreateserial \
     -days 3650 -extfile "$dir/tls/san" -out "$dir/tls/cert.pem" 2>/dev/null
   chmod 600 "$dir/tls/key.pem"
-  cp "$dir/tls/ca.pem" /usr/local/share/ca-certificates/portal-test-ca.crt
-  update-ca-certificates >/dev/null 2>&1
-  cert-sync --quiet /etc/ssl/certs/ca-certificates.crt
   samba-tool domain provision --targetdir="$dir" --realm=CORP.PORTAL.TEST --domain=CORP --host-name=dc1 \
     --server-role=dc --dns-backend=NONE --adminpass=$pass --use-rfc2307 \
     --option="interfaces=lo" --option="bind interfaces only=yes" --option="server services=ldap" \
@@ -47,6 +44,10 @@ if [ ! -f "$dir/etc/smb.conf" ]; then
   tool domain passwordsettings pso create PSO90 1 --max-pwd-age=90
   tool domain passwordsettings pso apply PSO90 carol
 fi
+# The CA is trusted anew on each start, as another checkout may have put its own in its place.
+cp "$dir/tls/ca.pem" /usr/local/share/ca-certificates/portal-test-ca.crt
+update-ca-certificates >/dev/null 2>&1
+cert-sync --quiet /etc/ssl/certs/ca-certificates.crt
 pgrep -f "samba -s $dir" >/dev/null || samba -s "$dir/etc/smb.conf" -D
 for i in $(seq 60); do (echo > /dev/tcp/127.0.0.1/636) 2>/dev/null && exit 0; sleep 1; done
 echo "the directory did not start" >&2; exit 1

@@ -4,6 +4,16 @@ Imports PasswordResetPortal
 Imports Xunit
 
 Public Class PageTests
+    Implements IDisposable
+
+    ' Each test starts from the start data and leaves it behind, so no licence outlives a test.
+    Public Sub New()
+        ResetDatabase()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        ResetDatabase()
+    End Sub
 
     Private Function Save(ByVal page As Browser, ByVal button As String, ByVal description As String, ByVal ParamArray sids() As String) As Browser
         Dim fields As New List(Of String) From {"SecurityGroupName", "x", "ADDomainComboBox", "CORP", "Description", description, "__EVENTTARGET", button}
@@ -23,7 +33,6 @@ Public Class PageTests
 
     <Fact>
     Public Sub OpenListsTheDomainsForSecurityAdminsOnly()
-        ResetDatabase()
         Dim page As New Browser
         Assert.Equal(HttpStatusCode.OK, page.Status)
         Assert.Equal("corp.portal.test", page.Options("ADDomainComboBox")("CORP"))
@@ -35,7 +44,6 @@ Public Class PageTests
 
     <Fact>
     Public Sub ChangingTheDomainUsesItsPrivilegedAccount()
-        ResetDatabase()
         Sql("INSERT INTO [PR_PrivilegedAccounts] ([UserName], [Password]) VALUES (?, ?)", "CORP\Administrator", "wrong")
         Sql("INSERT INTO [PR_ADDomains] ([ADDomainNetBIOS], [FQDN], [ADDomainLDAP], [PrivilegedAccountID], [DomainControllerFQDN]) VALUES (?, ?, ?, ?, ?)", "OTHER", "other.portal.test", "dc=other,dc=portal,dc=test", 2, "dc1.corp.portal.test")
         Dim page As New Browser
@@ -49,7 +57,6 @@ Public Class PageTests
 
     <Fact>
     Public Sub SearchListsTheGroupsWhoseNameHoldsTheText()
-        ResetDatabase()
         Dim page As Browser = New Browser().Search("fin")
         Assert.Equal({"Finance", "Finance Managers"}, page.Options("SecurityGroupListBox").Values.OrderBy(Function(name) name))
         Assert.All(page.Options("SecurityGroupListBox").Keys, Sub(sid) Assert.Matches("^S-1-5-21-\d+-\d+-\d+-\d+$", sid))
@@ -64,7 +71,6 @@ Public Class PageTests
 
     <Fact>
     Public Sub SaveAddsEachSelectedGroupOnceAndNoAccountUnlicensed()
-        ResetDatabase()
         Dim page As Browser = New Browser().Search("fin")
         Dim sids() As String = page.Options("SecurityGroupListBox").Keys.ToArray
         Assert.Equal("/default.aspx", Save(page, "SaveButton", "", sids).Location)
@@ -84,7 +90,6 @@ Public Class PageTests
 
     <Fact>
     Public Sub SaveImportsNestedMembersWithinTheLicenceTotal()
-        ResetDatabase()
         Sql("INSERT INTO [PR_License] ([NumberOfLicenses]) VALUES (?)", 2)
 
         ' CycleA holds alice and CycleB, which holds carol (under the 90-day PSO) and CycleA again.
@@ -102,13 +107,11 @@ Public Class PageTests
 
     <Fact>
     Public Sub CancelReturnsToTheList()
-        ResetDatabase()
         Assert.Equal("/default.aspx", New Browser().Post("__EVENTTARGET", "CancelButton").Location)
     End Sub
 
     <Fact>
     Public Sub DomainOfAnAccountIsTheLongestMatchingRoot()
-        ResetDatabase()
         Sql("INSERT INTO [PR_ADDomains] ([ADDomainNetBIOS], [FQDN], [ADDomainLDAP]) VALUES (?, ?, ?)", "PORTAL", "portal.test", "dc=portal,dc=test")
         Sql("INSERT INTO [PR_ADDomains] ([ADDomainNetBIOS], [FQDN], [ADDomainLDAP]) VALUES (?, ?, ?)", "SUB", "sub.corp.portal.test", "dc=sub,dc=corp,dc=portal,dc=test")
         Dim domains As DataTable = ActiveDirectory.QueryAllDomainsSortedByFQDNLength()
@@ -121,7 +124,6 @@ Public Class PageTests
 
     <Fact>
     Public Sub LicenceTotalLeavesRoomOrRefuses()
-        ResetDatabase()
         Assert.DoesNotContain(License.QueryNumberOfLicenses(), {0, -1})
         Assert.False(License.CheckLicenseCountForCSVImport(1))
         Sql("INSERT INTO [PR_Users] ([SID]) VALUES (?)", "S-1-5-21-1")
