@@ -159,8 +159,9 @@ Partial Class admin_passwordresetportal_securitygroups_addgroup
                 ds.Filter = "(&(objectClass=group)(cn=*" & EscapeLdapFilterValue(strSecurityGroupLowerCase) & "*))"
 
                 Dim sr As SearchResult
+                Dim Results As SearchResultCollection = ds.FindAll
 
-                For Each sr In ds.FindAll
+                For Each sr In Results
 
                     IsSecurityGroupFound = True ' added this for troubleshooting purposes, may want to leave in for future troubleshooting?
 
@@ -182,6 +183,10 @@ Partial Class admin_passwordresetportal_securitygroups_addgroup
                     SecurityGroupListBox.Items.Add(li)
 
                 Next
+
+                Results.Dispose()
+                ds.Dispose()
+                deRoot.Dispose()
 
                 If IsSecurityGroupFound = False Then
                     StatusLabel.Text = "Status: Security Group not found"
@@ -274,6 +279,8 @@ Partial Class admin_passwordresetportal_securitygroups_addgroup
 
                         End If
 
+                        SingleUser.Dispose()
+
                     End If
                 Else
 
@@ -332,7 +339,11 @@ Partial Class admin_passwordresetportal_securitygroups_addgroup
 
             Next
 
+            myGroup.Dispose()
+
         End If
+
+        principalContext.Dispose()
 
     End Sub
 
@@ -359,6 +370,8 @@ Partial Class admin_passwordresetportal_securitygroups_addgroup
         ' and 864000000000 is the number of intervals in a day. For example, -36288000000000 gives
         ' 42 days. CInt rounds any fraction.
         MaximumPasswordAge_CovertToDays = CInt(CDbl((largeInt.HighPart) * (2 ^ 32) + largeInt.LowPart) / (-864000000000.0))
+
+        de.Dispose()
 
         Return MaximumPasswordAge_CovertToDays
 
@@ -495,6 +508,9 @@ Partial Class admin_passwordresetportal_securitygroups_addgroup
                                         Next
                                     End If
 
+                                    srch.Dispose()
+                                    Search.Dispose()
+
                                     If DifferentPSO = True Then
 
                                         ' Check if this PSO has already been added to the datatable $MaxAgeTable - in the event multiple users will share the same PSO, to make things faster, so we are not continually querying for the same details
@@ -526,6 +542,7 @@ Partial Class admin_passwordresetportal_securitygroups_addgroup
 
                                             MaxAge = PSOPwdExpiryDays
 
+                                            PSOResultCol.Dispose()
                                             Search_PSO.Dispose()
                                             PSODE.Dispose()
 
@@ -589,6 +606,8 @@ Partial Class admin_passwordresetportal_securitygroups_addgroup
                 End If
 
             Next
+
+            myGroup.Dispose()
 
         End If
 
@@ -752,7 +771,6 @@ Partial Class admin_passwordresetportal_securitygroups_addgroup
                 QuerySecurityGroupMembership(Session("SecurityGroupID"), Session("SecurityGroupName"), ADDomainComboBox.SelectedItem.Text, ADDomainComboBox.SelectedItem.Attributes("DomainControllerFQDN").ToString, SecurityGroupListBox.SelectedItems(intCount).Value)
 
                 Session("TotalNumberOfAccountsToAdd") = 0
-                Session("SecurityGroupName") = ""
 
                 HttpContext.Current.Session.Timeout() = HttpContext.Current.Session("InactivityTimeout")
 
@@ -762,6 +780,8 @@ Partial Class admin_passwordresetportal_securitygroups_addgroup
                     ScriptManager.RegisterStartupScript(Me, Me.GetType(), "RunJavascript", str.ToString, True)
 
                 End If
+
+                Session("SecurityGroupName") = ""
 
             End If
 

@@ -208,6 +208,11 @@ Namespace System.DirectoryServices
 
     Public Class SearchResultCollection
         Inherits List(Of SearchResult)
+        Implements IDisposable
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
+
     End Class
 
     Public Class DirectorySearcher
