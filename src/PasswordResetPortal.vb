@@ -46,8 +46,8 @@ Namespace PasswordResetPortal
             Return CInt(QueryDatabase("SELECT COUNT(*) FROM [PR_Users]").Rows(0)(0))
         End Function
 
-        Public Shared Sub AddNewUserViaManualADSync(ByVal SID As String, ByVal LoginName As String, ByVal FirstName As String, ByVal Surname As String, ByVal EmailAddress As String, ByVal UserPrincipalName As String, ByVal LastPasswordChange As DateTime, ByVal MaximumPasswordAge As Double, ByVal PWDNeverExpires As Boolean, ByVal PwdDnFatherCanExpires As Boolean)
-            QueryDatabase("INSERT INTO [PR_Users] ([SID], [LoginName], [FirstName], [Surname], [EmailAddress], [UserPrincipalName], [LastPasswordChange], [MaximumPasswordAge], [PWDNeverExpires], [PwdDnFatherCanExpires]) VALUES (?, ?, ?, ?, ?, ?, ?, ?, ?, ?)", SID, LoginName, FirstName, Surname, EmailAddress, UserPrincipalName, LastPasswordChange, MaximumPasswordAge, PWDNeverExpires, PwdDnFatherCanExpires)
+        Public Shared Sub AddNewUserViaManualADSync(ByVal SID As String, ByVal LoginName As String, ByVal FirstName As String, ByVal Surname As String, ByVal EmailAddress As String, ByVal UserPrincipalName As String, ByVal LastPasswordChange As DateTime, ByVal MaximumPasswordAge As Double, ByVal UserCannotChangePassword As Boolean, ByVal PasswordNeverExpires As Boolean)
+            QueryDatabase("INSERT INTO [PR_Users] ([SID], [LoginName], [FirstName], [Surname], [EmailAddress], [UserPrincipalName], [LastPasswordChange], [MaximumPasswordAge], [UserCannotChangePassword], [PasswordNeverExpires]) VALUES (?, ?, ?, ?, ?, ?, ?, ?, ?, ?)", SID, LoginName, FirstName, Surname, EmailAddress, UserPrincipalName, LastPasswordChange, MaximumPasswordAge, UserCannotChangePassword, PasswordNeverExpires)
         End Sub
 
     End Class

@@ -471,8 +471,8 @@ Partial Class admin_passwordresetportal_securitygroups_addgroup
                                     Dim MaxAge As Double = 0
                                     Dim MaxAgeInt As Integer = 0
                                     Dim PolicyName As String = ""
-                                    Dim PWDNeverExpires As Boolean = SingleUser.UserCannotChangePassword
-                                    Dim PwdDnFatherCanExpires As Boolean = SingleUser.PasswordNeverExpires
+                                    Dim UserCannotChangePassword As Boolean = SingleUser.UserCannotChangePassword
+                                    Dim PasswordNeverExpires As Boolean = SingleUser.PasswordNeverExpires
 
                                     ' A user whose password was never set keeps the default
                                     ' DateTime value.
@@ -561,7 +561,7 @@ Partial Class admin_passwordresetportal_securitygroups_addgroup
                                     End If
 
                                     ' Adding New User
-                                    PasswordResetPortal.User.AddNewUserViaManualADSync(ObjectSIDDetailsPage, LoginName, strUserGivenName, strUserSurname, strUserEmailAddress, UserPrincipalName, LastPasswordChange, MaxAge, PWDNeverExpires, PwdDnFatherCanExpires)
+                                    PasswordResetPortal.User.AddNewUserViaManualADSync(ObjectSIDDetailsPage, LoginName, strUserGivenName, strUserSurname, strUserEmailAddress, UserPrincipalName, LastPasswordChange, MaxAge, UserCannotChangePassword, PasswordNeverExpires)
 
                                     ' Added this here so we have the total list of users in our drop down list for the "From Account", as we are adding new records could be duplicate information
                                     userAccounts.Rows.Add(New Object() {ObjectSIDDetailsPage, LoginName, strUserGivenName, strUserSurname, strUserEmailAddress})
