@@ -353,7 +353,7 @@ Partial Class admin_passwordresetportal_securitygroups_addgroup
     ''' </summary>
     Public Function ReturnDomainMaxPwdAgeInDays(ByVal FQDN As String, ByVal DomainControllerFQDN As String, ByVal PrivilegedAccountUserName As String, ByVal PrivilegedAccountPassword As String) As Integer
 
-        Dim MaximumPasswordAge_CovertToDays As Integer = 42
+        Dim MaximumPasswordAge_ConvertToDays As Integer = 42
 
         Dim strDomainControllerFQDN As String = ""
 
@@ -369,11 +369,11 @@ Partial Class admin_passwordresetportal_securitygroups_addgroup
         ' maxPwdAge is a negative count of 100-nanosecond intervals split into two 32-bit halves,
         ' and 864000000000 is the number of intervals in a day. For example, -36288000000000 gives
         ' 42 days. CInt rounds any fraction.
-        MaximumPasswordAge_CovertToDays = CInt(CDbl((largeInt.HighPart) * (2 ^ 32) + largeInt.LowPart) / (-864000000000.0))
+        MaximumPasswordAge_ConvertToDays = CInt(CDbl((largeInt.HighPart) * (2 ^ 32) + largeInt.LowPart) / (-864000000000.0))
 
         de.Dispose()
 
-        Return MaximumPasswordAge_CovertToDays
+        Return MaximumPasswordAge_ConvertToDays
 
     End Function
 
@@ -394,8 +394,8 @@ Partial Class admin_passwordresetportal_securitygroups_addgroup
         MaxAgeTable.Columns.Add("PSO")
         MaxAgeTable.Columns.Add("MaximumPasswordAge")
 
-        Dim MaximumPasswordAge_CovertToDays As Integer
-        MaximumPasswordAge_CovertToDays = ReturnDomainMaxPwdAgeInDays(FQDN, DomainControllerFQDN, Session("PrivilegedAccountUserName").ToString, Session("PrivilegedAccountPassword").ToString)
+        Dim MaximumPasswordAge_ConvertToDays As Integer
+        MaximumPasswordAge_ConvertToDays = ReturnDomainMaxPwdAgeInDays(FQDN, DomainControllerFQDN, Session("PrivilegedAccountUserName").ToString, Session("PrivilegedAccountPassword").ToString)
 
         Dim NumberOfLicenses As Integer = PasswordResetPortal.License.QueryNumberOfLicenses()
         Dim UserAccountCount As Integer = PasswordResetPortal.User.QueryNumberOfUsers()
@@ -557,7 +557,7 @@ Partial Class admin_passwordresetportal_securitygroups_addgroup
                                     Else
                                         ' When no PSO applies, the domain's default maximum age is
                                         ' used.
-                                        MaxAge = MaximumPasswordAge_CovertToDays
+                                        MaxAge = MaximumPasswordAge_ConvertToDays
                                     End If
 
                                     ' Adding New User
