@@ -79,10 +79,8 @@ Partial Class admin_passwordresetportal_securitygroups_addgroup
 
     Public Sub QueryADDomains()
 
-        Dim FQDN As String = ""
         Dim intNumber As Integer = 0
         Dim dt As New DataTable
-        Dim LDAPPath As String = ""
 
         dt = PasswordResetPortal.ActiveDirectory.QueryADDomains("")
 
@@ -140,18 +138,14 @@ Partial Class admin_passwordresetportal_securitygroups_addgroup
                     DomainControllerFQDN = ADDomainComboBox.SelectedItem.Attributes("DomainControllerFQDN").ToString
                 End If
 
-                Dim deRoot As New DirectoryEntry
                 ' Port 636 with Encryption makes this an LDAPS bind using the privileged account
                 ' held in session, which QueryADDomains or a domain change must have set.
-                deRoot = New DirectoryEntry("LDAP://" & DomainControllerFQDN & ":636", Session("PrivilegedAccountUserName").ToString, Session("PrivilegedAccountPassword").ToString, AuthenticationTypes.Encryption)
+                Dim deRoot As New DirectoryEntry("LDAP://" & DomainControllerFQDN & ":636", Session("PrivilegedAccountUserName").ToString, Session("PrivilegedAccountPassword").ToString, AuthenticationTypes.Encryption)
                 Dim ds As New DirectorySearcher(deRoot)
                 ' A non-zero PageSize turns on paged searching, so results beyond the server's
                 ' per-query size limit still come back.
                 ds.PageSize = 1000
                 ds.SearchScope = SearchScope.Subtree
-
-                Dim Timeout As TimeSpan = ds.ServerTimeLimit
-                ds.ServerTimeLimit = Timeout
 
                 Dim strSecurityGroupLowerCase As String = LCase(SecurityGroupName.Text)
                 ' An entry of "fin" becomes (&(objectClass=group)(cn=*fin*)). A "*" typed by the
@@ -269,7 +263,6 @@ Partial Class admin_passwordresetportal_securitygroups_addgroup
 
                     If SingleUser IsNot Nothing Then
 
-                        Dim LoginName As String = LCase(DomainName & "\" & SingleUser.SamAccountName)
                         Dim ObjectSIDDetailsPage As String = SingleUser.Sid.Value
 
                         ' Only accounts the portal does not hold yet add to the count.
@@ -289,7 +282,6 @@ Partial Class admin_passwordresetportal_securitygroups_addgroup
                     SecurityGroupLicenseCountDataTable.Rows.Add(New Object() {ObjectSID})
 
                     ' This section finds the root of the domain to build our connection string out for us. So for example DC=mydomain,DC=com,DC=au
-                    Dim LDAPPath As String = ""
                     Dim ldapNames() As String = User.DistinguishedName.ToString.Split(",")
                     Dim ldapDomain As String = ""
                     For Each section As String In ldapNames
@@ -384,8 +376,6 @@ Partial Class admin_passwordresetportal_securitygroups_addgroup
     ''' </summary>
     Public Sub QuerySecurityGroupMembership(ByVal intSecurityGroupID As Integer, ByVal strSecurityGroup As String, ByVal FQDN As String, ByVal DomainControllerFQDN As String, ByVal ObjectSID As String)
 
-        Dim PSOList As String = ""
-
         ' Create a new DataTable.
         Dim MaxAgeTable As DataTable
         MaxAgeTable = New DataTable()
@@ -469,7 +459,6 @@ Partial Class admin_passwordresetportal_securitygroups_addgroup
                                     Dim DifferentPSO As Boolean = False
                                     Dim LastPasswordChange As New DateTime
                                     Dim MaxAge As Double = 0
-                                    Dim MaxAgeInt As Integer = 0
                                     Dim PolicyName As String = ""
                                     Dim UserCannotChangePassword As Boolean = SingleUser.UserCannotChangePassword
                                     Dim PasswordNeverExpires As Boolean = SingleUser.PasswordNeverExpires
@@ -503,7 +492,6 @@ Partial Class admin_passwordresetportal_securitygroups_addgroup
                                             If key = "msds-resultantpso" Then
                                                 DifferentPSO = True
                                                 PolicyName = prop("msDS-ResultantPSO")(0).ToString
-                                                PSOList = PolicyName
                                             End If
                                         Next
                                     End If

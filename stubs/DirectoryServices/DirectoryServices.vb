@@ -2,7 +2,7 @@
 ' members that the page and the AccountManagement stand-in use. Port 636 means LDAPS. Values are
 ' typed by the attribute's syntax in the directory's schema: a Large Integer comes back as a
 ' LargeInteger through DirectoryEntry and as Long through a search, an octet string or SID as
-' Byte(), anything else as String. PageSize and ServerTimeLimit are kept but not sent: the
+' Byte(), anything else as String. PageSize is kept but not sent: the
 ' server's own page size bounds a search.
 Imports Novell.Directory.Ldap
 
@@ -122,9 +122,6 @@ Namespace System.DirectoryServices
         Friend Password As String
         Private Loaded As ResultPropertyCollection
 
-        Public Sub New()
-        End Sub
-
         ''' <summary>
         ''' LDAP://host:port binds to the domain root, LDAP://host:port/DN to that object.
         ''' </summary>
@@ -221,7 +218,6 @@ Namespace System.DirectoryServices
         Private ReadOnly SearchRoot As DirectoryEntry
 
         Public Property PageSize As Integer
-        Public Property ServerTimeLimit As TimeSpan = TimeSpan.FromSeconds(-1)
         Public Property SearchScope As SearchScope = SearchScope.Subtree
         Public Property Filter As String = "(objectClass=*)"
         Public ReadOnly Property PropertiesToLoad As New Specialized.StringCollection
