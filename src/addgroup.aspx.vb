@@ -85,7 +85,7 @@ Partial Class admin_passwordresetportal_securitygroups_addgroup
         dt = PasswordResetPortal.ActiveDirectory.QueryADDomains("")
 
         If dt.Rows.Count = 0 Then
-            Context.Session("FunctionCall") = "Page = " & Page.Request.Url.AbsolutePath & ", Method = " & MethodInfo.GetCurrentMethod().Name.ToString
+            Context.Session("FunctionCall") = "Page = " & Page.Request.Url.AbsolutePath & ", Method = " & MethodInfo.GetCurrentMethod().Name
             ' Redirect with False does not end the request, so the code below still runs. With no
             ' rows the loop is skipped.
             Response.Redirect("/error/recordnotfound.aspx", False)
@@ -282,7 +282,7 @@ Partial Class admin_passwordresetportal_securitygroups_addgroup
                     SecurityGroupLicenseCountDataTable.Rows.Add(New Object() {ObjectSID})
 
                     ' This section finds the root of the domain to build our connection string out for us. So for example DC=mydomain,DC=com,DC=au
-                    Dim ldapNames() As String = User.DistinguishedName.ToString.Split(",")
+                    Dim ldapNames() As String = User.DistinguishedName.Split(",")
                     Dim ldapDomain As String = ""
                     For Each section As String In ldapNames
                         Dim x() As String = section.Split("=")
@@ -361,7 +361,7 @@ Partial Class admin_passwordresetportal_securitygroups_addgroup
         ' maxPwdAge is a negative count of 100-nanosecond intervals split into two 32-bit halves,
         ' and 864000000000 is the number of intervals in a day. For example, -36288000000000 gives
         ' 42 days. CInt rounds any fraction.
-        MaximumPasswordAge_ConvertToDays = CInt(CDbl((largeInt.HighPart) * (2 ^ 32) + largeInt.LowPart) / (-864000000000.0))
+        MaximumPasswordAge_ConvertToDays = CInt(((largeInt.HighPart) * (2 ^ 32) + largeInt.LowPart) / (-864000000000.0))
 
         de.Dispose()
 
@@ -430,7 +430,7 @@ Partial Class admin_passwordresetportal_securitygroups_addgroup
 
                         ObjectSIDDetailsPage = SingleUser.Sid.Value
 
-                        LoginName = PasswordResetPortal.ActiveDirectory.GetUsersDomainNetBIOSFromDistinguishedName(dtDomains, SingleUser.SamAccountName, User.DistinguishedName.ToString, Session("PrivilegedAccountUserName").ToString, Session("PrivilegedAccountPassword").ToString)
+                        LoginName = PasswordResetPortal.ActiveDirectory.GetUsersDomainNetBIOSFromDistinguishedName(dtDomains, SingleUser.SamAccountName, User.DistinguishedName, Session("PrivilegedAccountUserName").ToString, Session("PrivilegedAccountPassword").ToString)
 
                         ' This is the fallback when the DN matches no known domain. Only this path
                         ' lower-cases the login name.
@@ -765,7 +765,7 @@ Partial Class admin_passwordresetportal_securitygroups_addgroup
                 If InsufficientLicenses = False Then
 
                     Dim str As String = "insufficientLicenses('" & Session("SecurityGroupName") & "');"
-                    ScriptManager.RegisterStartupScript(Me, Me.GetType(), "RunJavascript", str.ToString, True)
+                    ScriptManager.RegisterStartupScript(Me, Me.GetType(), "RunJavascript", str, True)
 
                 End If
 
