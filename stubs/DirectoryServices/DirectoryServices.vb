@@ -2,8 +2,8 @@
 ' members that the page and the AccountManagement stand-in use. Port 636 means LDAPS. Values are
 ' typed by the attribute's syntax in the directory's schema: a Large Integer comes back as a
 ' LargeInteger through DirectoryEntry and as Long through a search, an octet string or SID as
-' Byte(), anything else as String. PageSize is kept but not sent: the
-' server's own page size bounds a search.
+' Byte(), anything else as String. PageSize is kept but not sent: the server's own page size
+' bounds a search.
 Imports Novell.Directory.Ldap
 
 Namespace System.DirectoryServices
